@@ -543,7 +543,7 @@ Partial Public Class Db2DataSourceItem
                         p.ParameterName = "P" & paramCount.ToString()
                         paramCount += 1
 
-                        p.Value = where.Values(0) & "%"
+                        p.Value = "%" & where.Values(0) & "%"
                         p.Direction = ParameterDirection.Input
                         myCommand.Parameters.Add(p)
 
@@ -554,7 +554,7 @@ Partial Public Class Db2DataSourceItem
                         p.ParameterName = "P" & paramCount.ToString()
                         paramCount += 1
 
-                        p.Value = "%" & where.Values(0) & "%"
+                        p.Value = "%" & where.Values(0)
                         p.Direction = ParameterDirection.Input
                         myCommand.Parameters.Add(p)
 
@@ -565,7 +565,7 @@ Partial Public Class Db2DataSourceItem
                         p.ParameterName = "P" & paramCount.ToString()
                         paramCount += 1
 
-                        p.Value = "%" & where.Values(0)
+                        p.Value = where.Values(0) & "%"
                         p.Direction = ParameterDirection.Input
                         myCommand.Parameters.Add(p)
 

@@ -28,6 +28,9 @@ Public Class Db2DataSourceItemTests
         Assert.Equal("1", Ids("job1", WhereStatementTypeOptions.LessThan, {"score"}, 20))
         Assert.Equal("1,2", Ids("job1", WhereStatementTypeOptions.LessThanOrEqual, {"score"}, 20))
         Assert.Equal("2,5", Ids("job1", WhereStatementTypeOptions.Like, {"name"}, "J%s"))
+        Assert.Equal("1,3,4", Ids("job1", WhereStatementTypeOptions.Contains, {"name"}, "mith"))
+        Assert.Equal("1,4", Ids("job1", WhereStatementTypeOptions.StartsWith, {"name"}, "Smith"))
+        Assert.Equal("1,3", Ids("job1", WhereStatementTypeOptions.EndsWith, {"name"}, "mith"))
         Assert.Equal("1,3", Ids("job1", WhereStatementTypeOptions.InList, {"score"}, 10, 30))
         Assert.Equal("1,2", Ids("job1", WhereStatementTypeOptions.InPairedList, {"name", "score"}, "Jones", 20, "Smith", 10, "Smith", 40))
 
