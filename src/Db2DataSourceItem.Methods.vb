@@ -290,7 +290,8 @@ Partial Public Class Db2DataSourceItem
         MyCommand.CommandType = CommandType.Text
 
         ' Setup Row Version Command if Necessary
-        If QueryInfo.PrimaryKeyFieldIsAutoInc OrElse QueryInfo.ConcurrencyType = ConcurrencyTypeOptions.OptimisticRowVersion Then
+        If QueryInfo.PrimaryKeyFieldIsAutoInc OrElse QueryInfo.ConcurrencyType = ConcurrencyTypeOptions.OptimisticRowVersion OrElse _
+                QueryInfo.ConcurrencyType = ConcurrencyTypeOptions.OptimisticTimeStamp Then
             SelectCommand = CreateBlankDbCommand()
 
             MySql = New System.Text.StringBuilder(256)
@@ -304,7 +305,8 @@ Partial Public Class Db2DataSourceItem
                 MySql.Append(""", ")
             End If
 
-            If QueryInfo.ConcurrencyType = ConcurrencyTypeOptions.OptimisticRowVersion Then
+            If QueryInfo.ConcurrencyType = ConcurrencyTypeOptions.OptimisticRowVersion OrElse _
+                    QueryInfo.ConcurrencyType = ConcurrencyTypeOptions.OptimisticTimeStamp Then
                 MySql.Append("""")
                 ' Only the first row version field is read back.
                 MySql.Append(QueryInfo.RowVersionFields(0))

@@ -82,6 +82,18 @@ Public Class Db2DataSourceItemTests
     End Sub
 
     <Fact>
+    Public Sub UpdateRowInsertsUnderTimeStampAndReadsBackTheDatabasesVersion()
+        Scalar("DROP TABLE IF EXISTS public.job4ts; CREATE TABLE public.job4ts (id integer PRIMARY KEY, name varchar(50), score integer, ver integer DEFAULT 7)")
+        Dim dt = Load(Item, "job4ts")
+        Dim row = dt.Rows.Add(3, "Ann", 5, Nothing)
+        Dim qi = Info("job4ts", QueryTypeOptions.InsertQuery, ConcurrencyTypeOptions.OptimisticTimeStamp)
+        qi.PrimaryKeyFieldIsAutoInc = False
+
+        Assert.Equal(1, Save(qi, row))
+        Assert.Equal(7, CInt(row("ver")))
+    End Sub
+
+    <Fact>
     Public Sub UpdateRowUpdatesUnderEachConcurrencyType()
         NewTable("job5", "'A', 1", "'B', NULL", "'C', 3")
         Dim dt = Load(Item, "job5")
