@@ -20,7 +20,7 @@ Public Class Db2DataSourceItemTests
 
     <Fact>
     Public Sub SelectQueryFiltersWithEachStatementTypeAndOrders()
-        NewTable("job1", "'Smith', 10", "'Jones', 20", "'Blacksmith', 30", "'Smithers', 40", "'Jones', 50")
+        NewTable("job1", "Smith", 10, "Jones", 20, "Blacksmith", 30, "Smithers", 40, "Jones", 50)
 
         Assert.Equal("2,5", Ids("job1", WhereStatementTypeOptions.Equal, {"name"}, "Jones"))
         Assert.Equal("3,4,5", Ids("job1", WhereStatementTypeOptions.GreaterThan, {"score"}, 20))
@@ -47,7 +47,7 @@ Public Class Db2DataSourceItemTests
 
     <Fact>
     Public Sub SelectTopQueryFetchesTheFirstRowsOfTheOrdering()
-        NewTable("job2", "'Cy', 1", "'Al', 2", "'Bo', 3")
+        NewTable("job2", "Cy", 1, "Al", 2, "Bo", 3)
         Dim qi = Info("job2", QueryTypeOptions.SelectTopQuery)
         qi.TopRowCount = 2
         qi.Fields.Add("name")
@@ -72,7 +72,7 @@ Public Class Db2DataSourceItemTests
 
     <Fact>
     Public Sub UpdateRowInsertsAndReadsBackTheKeyAndVersion()
-        NewTable("job4", "'Old', 1")
+        NewTable("job4", "Old", 1)
         Dim dt = Load(Item, "job4")
         Dim row = dt.Rows.Add(Nothing, "Ann", 5, 1)
 
@@ -95,7 +95,7 @@ Public Class Db2DataSourceItemTests
 
     <Fact>
     Public Sub UpdateRowUpdatesUnderEachConcurrencyType()
-        NewTable("job5", "'A', 1", "'B', NULL", "'C', 3")
+        NewTable("job5", "A", 1, "B", Nothing, "C", 3)
         Dim dt = Load(Item, "job5")
         Dim concurrency = {ConcurrencyTypeOptions.None, ConcurrencyTypeOptions.OptimisticAllFields, ConcurrencyTypeOptions.OptimisticRowVersion}
         For i = 0 To 2
@@ -110,7 +110,7 @@ Public Class Db2DataSourceItemTests
 
     <Fact>
     Public Sub UpdateRowDeletesKeyedOnOriginalValues()
-        NewTable("job6", "'A', NULL", "'B', 2")
+        NewTable("job6", "A", Nothing, "B", 2)
         Dim dt = Load(Item, "job6")
         dt.Rows(0)("name") = "edited"
         dt.Rows(0).Delete()
@@ -134,7 +134,7 @@ Public Class Db2DataSourceItemTests
     <InlineData(ConcurrencyTypeOptions.OptimisticAllFields, True)>
     Public Sub ConflictsGoToTheConcurrencyHandler(ByVal Concurrency As ConcurrencyTypeOptions, ByVal Delete As Boolean)
         For Each answer In {ConcurrencyExceptionHandlingOptions.RetryUpdate, ConcurrencyExceptionHandlingOptions.SkipRow, ConcurrencyExceptionHandlingOptions.Cancel}
-            NewTable("conflict", "'A', 1")
+            NewTable("conflict", "A", 1)
             Dim item = NewItem()
             Dim dt = Load(item, "conflict")
             If Delete Then dt.Rows(0).Delete() Else dt.Rows(0)("name") = "mine"

@@ -10,22 +10,25 @@ Module StandIn
         Return New Db2DataSourceItem("db2", ConnectionString, OdbcFactory.Instance)
     End Function
 
-    Public Function Scalar(ByVal Sql As String) As Object
+    Public Function Scalar(ByVal Sql As String, ParamArray Values As Object()) As Object
         Using c As New OdbcConnection(ConnectionString), cmd As New OdbcCommand(Sql, c)
+            For Each v In Values
+                cmd.Parameters.AddWithValue("?", If(v, DBNull.Value))
+            Next
             c.Open()
             Return cmd.ExecuteScalar()
         End Using
     End Function
 
     ''' <summary>
-    ''' Makes public.[Table] anew with an auto-increment key, and inserts the rows given as
-    ''' "name, score" value lists; each row starts at version 1.
+    ''' Makes public.[Table] anew with an auto-increment key, and inserts rows given as
+    ''' name, score, name, score, ...; each row starts at version 1.
     ''' </summary>
-    Public Sub NewTable(ByVal Table As String, ParamArray Rows As String())
+    Public Sub NewTable(ByVal Table As String, ParamArray Rows As Object())
         Scalar("DROP TABLE IF EXISTS public." & Table & " CASCADE; CREATE TABLE public." & Table &
                " (id serial PRIMARY KEY, name varchar(50), score integer, ver integer)")
-        For Each r In Rows
-            Scalar("INSERT INTO public." & Table & " (name, score, ver) VALUES (" & r & ", 1)")
+        For i = 0 To Rows.Length - 1 Step 2
+            Scalar("INSERT INTO public." & Table & " (name, score, ver) VALUES (?, ?, 1)", Rows(i), Rows(i + 1))
         Next
     End Sub
 
