@@ -72,7 +72,7 @@ Partial Public Class Db2DataSourceItem
             For Each s In QueryInfo.RowVersionFields
                 MySql.Append(" AND ((""")
                 MySql.Append(s)
-                MySql.Append(""" = ?) OR (CAST(? AS INTEGER) IS NULL))")
+                MySql.Append(""" = ?) OR (CAST(? AS " & If(QueryInfo.ConcurrencyType = ConcurrencyTypeOptions.OptimisticTimeStamp, "TIMESTAMP", "INTEGER") & ") IS NULL))")
 
                 p = CreateDbParameter(QueryInfo, s)
                 p.ParameterName = "P" & CurrentParam.ToString()
@@ -319,9 +319,9 @@ Partial Public Class Db2DataSourceItem
             MySql.Append(QueryInfo.TableSchema)
             MySql.Append(""".""")
             MySql.Append(QueryInfo.TableName)
-            MySql.Append(""" WHERE ")
+            MySql.Append(""" WHERE """)
             MySql.Append(QueryInfo.PrimaryKeyFields(0))
-            MySql.Append(" = ")
+            MySql.Append(""" = ")
             If QueryInfo.PrimaryKeyFieldIsAutoInc Then
                 ' This select must run immediately after the insert on the same connection,
                 ' because IDENTITY_VAL_LOCAL() reflects the latest identity assigned there.
@@ -416,7 +416,7 @@ Partial Public Class Db2DataSourceItem
 
     ''' <summary>
     ''' Builds a SELECT from QueryInfo. Example with fields A and B, an Equal condition on ID,
-    ''' ordering by A and a top count of 10: SELECT "A", "B" FROM "S"."T" WHERE ID = ? ORDER BY
+    ''' ordering by A and a top count of 10: SELECT "A", "B" FROM "S"."T" WHERE "ID" = ? ORDER BY
     ''' "A" FETCH FIRST 10 ROWS ONLY.
     ''' </summary>
     Private Function BuildSelectCommand(ByVal QueryInfo As QueryInformation) As System.Data.Common.DbCommand()
@@ -480,9 +480,10 @@ Partial Public Class Db2DataSourceItem
                         End If
 
                         prop = where.Fields(p2)
+                        mySql.Append("""")
                         mySql.Append(prop)
 
-                        mySql.Append(" = ?")
+                        mySql.Append(""" = ?")
 
                         ' Create a parameter for the value.
                         p = CreateDbParameter(QueryInfo, prop)
@@ -506,8 +507,9 @@ Partial Public Class Db2DataSourceItem
 
             Else
 
+                mySql.Append("""")
                 mySql.Append(where.Fields(0))
-                mySql.Append(" ")
+                mySql.Append(""" ")
 
                 Select Case where.StatementType
                     Case WhereStatementTypeOptions.Contains, _
@@ -740,7 +742,7 @@ Partial Public Class Db2DataSourceItem
             For Each s In QueryInfo.RowVersionFields
                 mySql.Append(" AND ((""")
                 mySql.Append(s)
-                mySql.Append(""" = ?) OR (CAST(? AS INTEGER) IS NULL))")
+                mySql.Append(""" = ?) OR (CAST(? AS " & If(QueryInfo.ConcurrencyType = ConcurrencyTypeOptions.OptimisticTimeStamp, "TIMESTAMP", "INTEGER") & ") IS NULL))")
 
                 ' These parameters keep the default SourceVersion and are filled from the
                 ' row's Current value.

@@ -14,6 +14,7 @@ Public Class Db2DataSourceItemTests
         Dim qi = Info(Table, QueryTypeOptions.SelectQuery)
         qi.Fields.Add("id")
         qi.OrderByFields.Add("id")
+        qi.FieldDbTypes("Score") = DbType.Int32
         qi.WhereStatements.Add(New WhereStatement With {.Fields = Fields, .Values = Values.ToList(), .StatementType = Type})
         Return String.Join(",", Query(Item, qi).Rows.Cast(Of DataRow)().Select(Function(r) r("id")))
     End Function
@@ -43,6 +44,11 @@ Public Class Db2DataSourceItemTests
         qi.Fields.Add("name")
         qi.OrderByFields.Add("name")
         Assert.Equal({"Blacksmith", "Jones", "Smith", "Smithers"}, Query(Item, qi).Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("name"))))
+
+        ' A column stored in mixed case is found by its exact name.
+        Scalar("ALTER TABLE public.job1 RENAME score TO ""Score""")
+        Assert.Equal("2", Ids("job1", WhereStatementTypeOptions.Equal, {"Score"}, 20))
+        Assert.Equal("2", Ids("job1", WhereStatementTypeOptions.InPairedList, {"name", "Score"}, "Jones", 20))
     End Sub
 
     <Fact>
@@ -81,16 +87,30 @@ Public Class Db2DataSourceItemTests
         Assert.Equal("Ann", CStr(Scalar("SELECT name FROM public.job4 WHERE id = 2 AND score = 5 AND ver = 1")))
     End Sub
 
+    ''' <summary>
+    ''' A table whose key is stored in mixed case and whose version is a timestamp that the
+    ''' database sets: the insert reads it back, and the update and delete match on it.
+    ''' </summary>
     <Fact>
-    Public Sub UpdateRowInsertsUnderTimeStampAndReadsBackTheDatabasesVersion()
-        Scalar("DROP TABLE IF EXISTS public.job4ts; CREATE TABLE public.job4ts (id integer PRIMARY KEY, name varchar(50), score integer, ver integer DEFAULT 7)")
-        Dim dt = Load(Item, "job4ts")
-        Dim row = dt.Rows.Add(3, "Ann", 5, Nothing)
+    Public Sub UpdateRowSavesUnderTimeStamp()
+        Scalar("DROP TABLE IF EXISTS public.job4ts; CREATE TABLE public.job4ts (""Id"" integer PRIMARY KEY, name varchar(50), score integer, ver timestamp DEFAULT '2026-12-15 10:00')")
+        Dim row = Query(Item, Info("job4ts", QueryTypeOptions.SelectQuery)).Rows.Add(3, "Ann", 5, Nothing)
         Dim qi = Info("job4ts", QueryTypeOptions.InsertQuery, ConcurrencyTypeOptions.OptimisticTimeStamp)
+        qi.PrimaryKeyFields = {"Id"}
         qi.PrimaryKeyFieldIsAutoInc = False
+        qi.FieldDbTypes("Id") = DbType.Int32
+        qi.FieldDbTypes("ver") = DbType.DateTime
 
         Assert.Equal(1, Save(qi, row))
-        Assert.Equal(7, CInt(row("ver")))
+        Assert.Equal(#12/15/2026 10:00#, CDate(row("ver")))
+        row.AcceptChanges()
+        row("name") = "Bo"
+        Assert.Equal(1, Save(qi, row))
+        Assert.Equal("Bo", CStr(Scalar("SELECT name FROM public.job4ts")))
+        row.AcceptChanges()
+        row.Delete()
+        Assert.Equal(1, Save(qi, row))
+        Assert.Equal(0L, CLng(Scalar("SELECT count(*) FROM public.job4ts")))
     End Sub
 
     <Fact>
