@@ -1,5 +1,3 @@
-Imports VelmeNex.StrataFrame.Configuration
-
 Partial Public Class Db2DataSourceItem
     Inherits DbDataSourceItem
 
@@ -144,7 +142,6 @@ Partial Public Class Db2DataSourceItem
         Dim Conn As System.Data.Common.DbConnection = Nothing
         Dim Trans As System.Data.Common.DbTransaction = Nothing
         Dim Reader As System.Data.IDataReader = Nothing
-        Dim newVersion As Object = Nothing
 
         Dim p As System.Data.Common.DbParameter
 
