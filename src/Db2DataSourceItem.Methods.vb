@@ -210,7 +210,7 @@ Partial Public Class Db2DataSourceItem
         ' StrataFrame Database
         Dim MyCommand As System.Data.Common.DbCommand = CreateBlankDbCommand()
         Dim SelectCommand As System.Data.Common.DbCommand = Nothing
-        Dim FieldCount As Integer = 0
+        Dim ParamCount As Integer = 0
         Dim p As System.Data.Common.DbParameter
 
         Dim MySql As New System.Text.StringBuilder(1024)
@@ -254,8 +254,8 @@ Partial Public Class Db2DataSourceItem
             For Each r In QueryInfo.PrimaryKeyFields
                 MySql.Append("?, ")
                 p = CreateDbParameter(QueryInfo, r)
-                p.ParameterName = "P" & FieldCount.ToString()
-                FieldCount += 1
+                p.ParameterName = "P" & ParamCount.ToString()
+                ParamCount += 1
                 p.SourceColumn = r
                 p.Direction = ParameterDirection.Input
                 MyCommand.Parameters.Add(p)
@@ -265,8 +265,8 @@ Partial Public Class Db2DataSourceItem
         For Each r In QueryInfo.Fields
             MySql.Append("?, ")
             p = CreateDbParameter(QueryInfo, r)
-            p.ParameterName = "P" & FieldCount.ToString()
-            FieldCount += 1
+            p.ParameterName = "P" & ParamCount.ToString()
+            ParamCount += 1
             p.SourceColumn = r
             p.Direction = ParameterDirection.Input
             MyCommand.Parameters.Add(p)
@@ -275,8 +275,8 @@ Partial Public Class Db2DataSourceItem
             For Each s As String In QueryInfo.RowVersionFields
                 MySql.Append("?, ")
                 p = CreateDbParameter(QueryInfo, s)
-                p.ParameterName = "P" & FieldCount.ToString()
-                FieldCount += 1
+                p.ParameterName = "P" & ParamCount.ToString()
+                ParamCount += 1
                 p.SourceColumn = s
                 p.Direction = ParameterDirection.Input
                 MyCommand.Parameters.Add(p)
@@ -329,10 +329,10 @@ Partial Public Class Db2DataSourceItem
             Else
                 MySql.Append("?")
                 p = CreateDbParameter(QueryInfo, QueryInfo.PrimaryKeyFields(0))
-                ' FieldCount carries on from the insert, so the names do not restart at P0.
+                ' ParamCount carries on from the insert, so the names do not restart at P0.
                 ' Binding is by position in any case.
-                p.ParameterName = "P" & FieldCount.ToString()
-                FieldCount += 1
+                p.ParameterName = "P" & ParamCount.ToString()
+                ParamCount += 1
                 p.SourceColumn = QueryInfo.PrimaryKeyFields(0)
                 p.Direction = ParameterDirection.Input
                 SelectCommand.Parameters.Add(p)
@@ -463,23 +463,21 @@ Partial Public Class Db2DataSourceItem
             mySql.Append("WHERE ")
         End If
 
-        Dim field As Object
-
         For Each where As WhereStatement In QueryInfo.WhereStatements
             If where.StatementType = WhereStatementTypeOptions.InPairedList Then
                 mySql.Append("(")
                 ' Values holds one value per field for each group, in field order. For
                 ' example, two fields and six values give three groups: ((F1 = ? AND F2 = ?)
                 ' OR (...) OR (...)).
-                For p1 As Integer = 0 To (CInt(where.Values.Count / where.Fields.Length) - 1)
+                For groupIndex As Integer = 0 To (CInt(where.Values.Count / where.Fields.Length) - 1)
                     mySql.Append("(")
-                    For p2 As Integer = 0 To (where.Fields.Length - 1)
+                    For fieldIndex As Integer = 0 To (where.Fields.Length - 1)
 
-                        If p2 > 0 Then
+                        If fieldIndex > 0 Then
                             mySql.Append(" AND ")
                         End If
 
-                        prop = where.Fields(p2)
+                        prop = where.Fields(fieldIndex)
                         mySql.Append("""")
                         mySql.Append(prop)
 
@@ -594,12 +592,12 @@ Partial Public Class Db2DataSourceItem
                         mySql.Append("(")
 
                         ' Each value gets its own marker; three values give IN (?, ?, ?).
-                        For Each field In where.Values
+                        For Each value In where.Values
                             mySql.Append("?, ")
 
                             p = CreateDbParameter(QueryInfo, where.Fields(0))
                             p.ParameterName = ":PARAM" & paramCount.ToString()
-                            p.Value = field
+                            p.Value = value
                             p.Direction = ParameterDirection.Input
                             myCommand.Parameters.Add(p)
                             paramCount += 1
