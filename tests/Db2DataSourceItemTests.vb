@@ -21,40 +21,40 @@ Public Class Db2DataSourceItemTests
 
     <Fact>
     Public Sub SelectQueryFiltersWithEachStatementTypeAndOrders()
-        NewTable("job1", "Smith", 10, "Jones", 20, "Blacksmith", 30, "Smithers", 40, "Jones", 50)
+        NewTable("filtered", "Smith", 10, "Jones", 20, "Blacksmith", 30, "Smithers", 40, "Jones", 50)
 
-        Assert.Equal("2,5", Ids("job1", WhereStatementTypeOptions.Equal, {"name"}, "Jones"))
-        Assert.Equal("3,4,5", Ids("job1", WhereStatementTypeOptions.GreaterThan, {"score"}, 20))
-        Assert.Equal("2,3,4,5", Ids("job1", WhereStatementTypeOptions.GreaterThanOrEqual, {"score"}, 20))
-        Assert.Equal("1", Ids("job1", WhereStatementTypeOptions.LessThan, {"score"}, 20))
-        Assert.Equal("1,2", Ids("job1", WhereStatementTypeOptions.LessThanOrEqual, {"score"}, 20))
-        Assert.Equal("2,5", Ids("job1", WhereStatementTypeOptions.Like, {"name"}, "J%s"))
-        Assert.Equal("1,3,4", Ids("job1", WhereStatementTypeOptions.Contains, {"name"}, "mith"))
-        Assert.Equal("1,4", Ids("job1", WhereStatementTypeOptions.StartsWith, {"name"}, "Smith"))
-        Assert.Equal("1,3", Ids("job1", WhereStatementTypeOptions.EndsWith, {"name"}, "mith"))
-        Assert.Equal("1,3", Ids("job1", WhereStatementTypeOptions.InList, {"score"}, 10, 30))
-        Assert.Equal("1,2", Ids("job1", WhereStatementTypeOptions.InPairedList, {"name", "score"}, "Jones", 20, "Smith", 10, "Smith", 40))
+        Assert.Equal("2,5", Ids("filtered", WhereStatementTypeOptions.Equal, {"name"}, "Jones"))
+        Assert.Equal("3,4,5", Ids("filtered", WhereStatementTypeOptions.GreaterThan, {"score"}, 20))
+        Assert.Equal("2,3,4,5", Ids("filtered", WhereStatementTypeOptions.GreaterThanOrEqual, {"score"}, 20))
+        Assert.Equal("1", Ids("filtered", WhereStatementTypeOptions.LessThan, {"score"}, 20))
+        Assert.Equal("1,2", Ids("filtered", WhereStatementTypeOptions.LessThanOrEqual, {"score"}, 20))
+        Assert.Equal("2,5", Ids("filtered", WhereStatementTypeOptions.Like, {"name"}, "J%s"))
+        Assert.Equal("1,3,4", Ids("filtered", WhereStatementTypeOptions.Contains, {"name"}, "mith"))
+        Assert.Equal("1,4", Ids("filtered", WhereStatementTypeOptions.StartsWith, {"name"}, "Smith"))
+        Assert.Equal("1,3", Ids("filtered", WhereStatementTypeOptions.EndsWith, {"name"}, "mith"))
+        Assert.Equal("1,3", Ids("filtered", WhereStatementTypeOptions.InList, {"score"}, 10, 30))
+        Assert.Equal("1,2", Ids("filtered", WhereStatementTypeOptions.InPairedList, {"name", "score"}, "Jones", 20, "Smith", 10, "Smith", 40))
 
-        Dim all = Query(Item, Info("job1", QueryTypeOptions.SelectQuery))
+        Dim all = Query(Item, Info("filtered", QueryTypeOptions.SelectQuery))
         Assert.Equal({"id", "name", "score", "ver"}, all.Columns.Cast(Of DataColumn)().Select(Function(c) c.ColumnName))
         Assert.Equal(5, all.Rows.Count)
 
-        Dim qi = Info("job1", QueryTypeOptions.SelectQuery)
+        Dim qi = Info("filtered", QueryTypeOptions.SelectQuery)
         qi.IsDistinct = True
         qi.Fields.Add("name")
         qi.OrderByFields.Add("name")
         Assert.Equal({"Blacksmith", "Jones", "Smith", "Smithers"}, Query(Item, qi).Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("name"))))
 
         ' A column stored in mixed case is found by its exact name.
-        Scalar("ALTER TABLE public.job1 RENAME score TO ""Score""")
-        Assert.Equal("2", Ids("job1", WhereStatementTypeOptions.Equal, {"Score"}, 20))
-        Assert.Equal("2", Ids("job1", WhereStatementTypeOptions.InPairedList, {"name", "Score"}, "Jones", 20))
+        Scalar("ALTER TABLE public.filtered RENAME score TO ""Score""")
+        Assert.Equal("2", Ids("filtered", WhereStatementTypeOptions.Equal, {"Score"}, 20))
+        Assert.Equal("2", Ids("filtered", WhereStatementTypeOptions.InPairedList, {"name", "Score"}, "Jones", 20))
     End Sub
 
     <Fact>
     Public Sub SelectTopQueryFetchesTheFirstRowsOfTheOrdering()
-        NewTable("job2", "Cy", 1, "Al", 2, "Bo", 3)
-        Dim qi = Info("job2", QueryTypeOptions.SelectTopQuery)
+        NewTable("top_rows", "Cy", 1, "Al", 2, "Bo", 3)
+        Dim qi = Info("top_rows", QueryTypeOptions.SelectTopQuery)
         qi.TopRowCount = 2
         qi.Fields.Add("name")
         qi.OrderByFields.Add("name")
@@ -78,13 +78,13 @@ Public Class Db2DataSourceItemTests
 
     <Fact>
     Public Sub UpdateRowInsertsAndReadsBackTheKeyAndVersion()
-        NewTable("job4", "Old", 1)
-        Dim dt = Load(Item, "job4")
+        NewTable("inserted", "Old", 1)
+        Dim dt = Load(Item, "inserted")
         Dim row = dt.Rows.Add(Nothing, "Ann", 5, 1)
 
-        Assert.Equal(1, Save(Info("job4", QueryTypeOptions.InsertQuery, ConcurrencyTypeOptions.OptimisticRowVersion), row))
+        Assert.Equal(1, Save(Info("inserted", QueryTypeOptions.InsertQuery, ConcurrencyTypeOptions.OptimisticRowVersion), row))
         Assert.Equal(2, CInt(row("id")))
-        Assert.Equal("Ann", CStr(Scalar("SELECT name FROM public.job4 WHERE id = 2 AND score = 5 AND ver = 1")))
+        Assert.Equal("Ann", CStr(Scalar("SELECT name FROM public.inserted WHERE id = 2 AND score = 5 AND ver = 1")))
     End Sub
 
     ''' <summary>
@@ -93,9 +93,9 @@ Public Class Db2DataSourceItemTests
     ''' </summary>
     <Fact>
     Public Sub UpdateRowSavesUnderTimeStamp()
-        Scalar("DROP TABLE IF EXISTS public.job4ts; CREATE TABLE public.job4ts (""Id"" integer PRIMARY KEY, name varchar(50), score integer, ver timestamp DEFAULT '2026-12-15 10:00')")
-        Dim row = Query(Item, Info("job4ts", QueryTypeOptions.SelectQuery)).Rows.Add(3, "Ann", 5, Nothing)
-        Dim qi = Info("job4ts", QueryTypeOptions.InsertQuery, ConcurrencyTypeOptions.OptimisticTimeStamp)
+        Scalar("DROP TABLE IF EXISTS public.timestamped; CREATE TABLE public.timestamped (""Id"" integer PRIMARY KEY, name varchar(50), score integer, ver timestamp DEFAULT '2026-12-15 10:00')")
+        Dim row = Query(Item, Info("timestamped", QueryTypeOptions.SelectQuery)).Rows.Add(3, "Ann", 5, Nothing)
+        Dim qi = Info("timestamped", QueryTypeOptions.InsertQuery, ConcurrencyTypeOptions.OptimisticTimeStamp)
         qi.PrimaryKeyFields = {"Id"}
         qi.PrimaryKeyFieldIsAutoInc = False
         qi.FieldDbTypes("Id") = DbType.Int32
@@ -106,40 +106,40 @@ Public Class Db2DataSourceItemTests
         row.AcceptChanges()
         row("name") = "Bo"
         Assert.Equal(1, Save(qi, row))
-        Assert.Equal("Bo", CStr(Scalar("SELECT name FROM public.job4ts")))
+        Assert.Equal("Bo", CStr(Scalar("SELECT name FROM public.timestamped")))
         row.AcceptChanges()
         row.Delete()
         Assert.Equal(1, Save(qi, row))
-        Assert.Equal(0L, CLng(Scalar("SELECT count(*) FROM public.job4ts")))
+        Assert.Equal(0L, CLng(Scalar("SELECT count(*) FROM public.timestamped")))
     End Sub
 
     <Fact>
     Public Sub UpdateRowUpdatesUnderEachConcurrencyType()
-        NewTable("job5", "A", 1, "B", Nothing, "C", 3)
-        Dim dt = Load(Item, "job5")
+        NewTable("updated", "A", 1, "B", Nothing, "C", 3)
+        Dim dt = Load(Item, "updated")
         Dim concurrency = {ConcurrencyTypeOptions.None, ConcurrencyTypeOptions.OptimisticAllFields, ConcurrencyTypeOptions.OptimisticRowVersion}
         For i = 0 To 2
             dt.Rows(i)("name") &= "2"
-            Assert.Equal(1, Save(Info("job5", QueryTypeOptions.UpdateQuery, concurrency(i)), dt.Rows(i)))
+            Assert.Equal(1, Save(Info("updated", QueryTypeOptions.UpdateQuery, concurrency(i)), dt.Rows(i)))
             Item.EndUpdateCommandCaching(dt, False)
         Next
 
         Assert.Equal(2, CInt(dt.Rows(2)("ver")))
-        Assert.Equal("A2 1,B2 1,C2 2", CStr(Scalar("SELECT string_agg(name || ' ' || ver, ',' ORDER BY id) FROM public.job5")))
+        Assert.Equal("A2 1,B2 1,C2 2", CStr(Scalar("SELECT string_agg(name || ' ' || ver, ',' ORDER BY id) FROM public.updated")))
     End Sub
 
     <Fact>
     Public Sub UpdateRowDeletesKeyedOnOriginalValues()
-        NewTable("job6", "A", Nothing, "B", 2)
-        Dim dt = Load(Item, "job6")
+        NewTable("deleted", "A", Nothing, "B", 2)
+        Dim dt = Load(Item, "deleted")
         dt.Rows(0)("name") = "edited"
         dt.Rows(0).Delete()
         dt.Rows(1).Delete()
 
-        Assert.Equal(1, Save(Info("job6", QueryTypeOptions.DeleteQuery, ConcurrencyTypeOptions.OptimisticAllFields), dt.Rows(0)))
+        Assert.Equal(1, Save(Info("deleted", QueryTypeOptions.DeleteQuery, ConcurrencyTypeOptions.OptimisticAllFields), dt.Rows(0)))
         Item.EndUpdateCommandCaching(dt, False)
-        Assert.Equal(1, Save(Info("job6", QueryTypeOptions.DeleteQuery, ConcurrencyTypeOptions.OptimisticRowVersion), dt.Rows(1)))
-        Assert.Equal(0L, CLng(Scalar("SELECT count(*) FROM public.job6")))
+        Assert.Equal(1, Save(Info("deleted", QueryTypeOptions.DeleteQuery, ConcurrencyTypeOptions.OptimisticRowVersion), dt.Rows(1)))
+        Assert.Equal(0L, CLng(Scalar("SELECT count(*) FROM public.deleted")))
     End Sub
 
     ''' <summary>
@@ -181,45 +181,45 @@ Public Class Db2DataSourceItemTests
 
     <Fact>
     Public Sub UpdateRowSavesThroughStoredProcedures()
-        NewTable("job7")
-        Scalar("CREATE OR REPLACE PROCEDURE public.job7_ins(INOUT rc integer, n varchar, s integer, INOUT k integer, INOUT v integer) LANGUAGE plpgsql AS $$ BEGIN " &
-               "INSERT INTO public.job7 (name, score, ver) VALUES (n, s, 1) RETURNING id, ver INTO k, v; GET DIAGNOSTICS rc = ROW_COUNT; END $$;" &
-               "CREATE OR REPLACE PROCEDURE public.job7_upd(INOUT rc integer, n varchar, s integer, k integer, INOUT v integer) LANGUAGE plpgsql AS $$ BEGIN " &
-               "UPDATE public.job7 SET name = n, score = s, ver = ver + 1 WHERE id = k AND ver = v RETURNING ver INTO v; GET DIAGNOSTICS rc = ROW_COUNT; END $$;" &
-               "CREATE OR REPLACE PROCEDURE public.job7_del(INOUT rc integer, k integer, v integer) LANGUAGE plpgsql AS $$ BEGIN " &
-               "DELETE FROM public.job7 WHERE id = k AND ver = v; GET DIAGNOSTICS rc = ROW_COUNT; END $$;")
+        NewTable("procedures")
+        Scalar("CREATE OR REPLACE PROCEDURE public.procedures_ins(INOUT rc integer, n varchar, s integer, INOUT k integer, INOUT v integer) LANGUAGE plpgsql AS $$ BEGIN " &
+               "INSERT INTO public.procedures (name, score, ver) VALUES (n, s, 1) RETURNING id, ver INTO k, v; GET DIAGNOSTICS rc = ROW_COUNT; END $$;" &
+               "CREATE OR REPLACE PROCEDURE public.procedures_upd(INOUT rc integer, n varchar, s integer, k integer, INOUT v integer) LANGUAGE plpgsql AS $$ BEGIN " &
+               "UPDATE public.procedures SET name = n, score = s, ver = ver + 1 WHERE id = k AND ver = v RETURNING ver INTO v; GET DIAGNOSTICS rc = ROW_COUNT; END $$;" &
+               "CREATE OR REPLACE PROCEDURE public.procedures_del(INOUT rc integer, k integer, v integer) LANGUAGE plpgsql AS $$ BEGIN " &
+               "DELETE FROM public.procedures WHERE id = k AND ver = v; GET DIAGNOSTICS rc = ROW_COUNT; END $$;")
         Dim procedure = Function(type As QueryTypeOptions, name As String)
-                            Dim qi = Info("job7", type, ConcurrencyTypeOptions.OptimisticRowVersion)
+                            Dim qi = Info("procedures", type, ConcurrencyTypeOptions.OptimisticRowVersion)
                             qi.UseStoredProcedure = True
                             qi.StoredProcedureName = "CALL public." & name
                             Return qi
                         End Function
-        Dim dt = Load(Item, "job7")
+        Dim dt = Load(Item, "procedures")
         Dim row = dt.Rows.Add(Nothing, "Ann", 5, Nothing)
 
-        Assert.Equal(1, Save(procedure(QueryTypeOptions.InsertQuery, "job7_ins(?, ?, ?, ?, ?)"), row))
+        Assert.Equal(1, Save(procedure(QueryTypeOptions.InsertQuery, "procedures_ins(?, ?, ?, ?, ?)"), row))
         Assert.Equal(1, CInt(row("id")))
         Assert.Equal(1, CInt(row("ver")))
         row.AcceptChanges()
         row("score") = 6
-        Assert.Equal(1, Save(procedure(QueryTypeOptions.UpdateQuery, "job7_upd(?, ?, ?, ?, ?)"), row))
+        Assert.Equal(1, Save(procedure(QueryTypeOptions.UpdateQuery, "procedures_upd(?, ?, ?, ?, ?)"), row))
         Assert.Equal(2, CInt(row("ver")))
-        Assert.Equal(6, CInt(Scalar("SELECT score FROM public.job7 WHERE ver = 2")))
+        Assert.Equal(6, CInt(Scalar("SELECT score FROM public.procedures WHERE ver = 2")))
         row.AcceptChanges()
         row.Delete()
-        Assert.Equal(1, Save(procedure(QueryTypeOptions.DeleteQuery, "job7_del(?, ?, ?)"), row))
-        Assert.Equal(0L, CLng(Scalar("SELECT count(*) FROM public.job7")))
+        Assert.Equal(1, Save(procedure(QueryTypeOptions.DeleteQuery, "procedures_del(?, ?, ?)"), row))
+        Assert.Equal(0L, CLng(Scalar("SELECT count(*) FROM public.procedures")))
     End Sub
 
     <Fact>
     Public Sub TransactionRollbackUndoesTheSaveAndCommitKeepsIt()
-        NewTable("job8")
-        Dim dt = Load(Item, "job8")
+        NewTable("transactional")
+        Dim dt = Load(Item, "transactional")
         For Each commit In {False, True}
             Using conn = Item.CreateBlankDbConnection()
                 conn.Open()
                 Item.Transactions("tx") = conn.BeginTransaction()
-                Dim qi = Info("job8", QueryTypeOptions.InsertQuery)
+                Dim qi = Info("transactional", QueryTypeOptions.InsertQuery)
                 qi.IsTransactional = True
                 qi.TransactionKey = "tx"
 
@@ -227,18 +227,18 @@ Public Class Db2DataSourceItemTests
                 If commit Then Item.Transactions("tx").Commit() Else Item.Transactions("tx").Rollback()
                 Item.EndUpdateCommandCaching(dt, True)
             End Using
-            Assert.Equal(If(commit, 1L, 0L), CLng(Scalar("SELECT count(*) FROM public.job8")))
+            Assert.Equal(If(commit, 1L, 0L), CLng(Scalar("SELECT count(*) FROM public.transactional")))
         Next
     End Sub
 
     <Fact>
     Public Sub EndUpdateCommandCachingClosesTheConnectionAndTheNextSaveConnectsAgain()
-        NewTable("job9")
-        Dim item As New Db2DataSourceItem("db2", ConnectionString & ";pqopt={application_name=job9}", OdbcFactory.Instance)
-        Dim dt = Load(item, "job9")
-        Dim connected = "SELECT count(*) FROM pg_stat_activity WHERE application_name = 'job9'"
+        NewTable("cached")
+        Dim item As New Db2DataSourceItem("db2", ConnectionString & ";pqopt={application_name=cached}", OdbcFactory.Instance)
+        Dim dt = Load(item, "cached")
+        Dim connected = "SELECT count(*) FROM pg_stat_activity WHERE application_name = 'cached'"
 
-        Assert.Equal(1, item.UpdateRow(Info("job9", QueryTypeOptions.InsertQuery), dt.Rows.Add(Nothing, "Ann", 5, 1), Nothing, Nothing))
+        Assert.Equal(1, item.UpdateRow(Info("cached", QueryTypeOptions.InsertQuery), dt.Rows.Add(Nothing, "Ann", 5, 1), Nothing, Nothing))
         Assert.NotEqual(0L, CLng(Scalar(connected)))
         item.EndUpdateCommandCaching(dt, False)
         For wait = 1 To 50
@@ -247,8 +247,8 @@ Public Class Db2DataSourceItemTests
         Next
         Assert.Equal(0L, CLng(Scalar(connected)))
 
-        Assert.Equal(1, item.UpdateRow(Info("job9", QueryTypeOptions.InsertQuery), dt.Rows.Add(Nothing, "Bo", 6, 1), Nothing, Nothing))
-        Assert.Equal(2L, CLng(Scalar("SELECT count(*) FROM public.job9")))
+        Assert.Equal(1, item.UpdateRow(Info("cached", QueryTypeOptions.InsertQuery), dt.Rows.Add(Nothing, "Bo", 6, 1), Nothing, Nothing))
+        Assert.Equal(2L, CLng(Scalar("SELECT count(*) FROM public.cached")))
     End Sub
 
     <Fact>
